@@ -53,8 +53,8 @@ Namespace Global.System.Data.OleDb
         End Function
     End Class
 
-    ' Jet's LIKE: % any run of characters, _ one character, [..] one of a set ([!..] none of it),
-    ' so [%] is a literal %; case-insensitive. SQLite calls like(pattern, text).
+    ' Jet's LIKE: % any run of characters, _ one character, [..] one of a set, so [%] is a
+    ' literal %; case-insensitive. SQLite calls like(pattern, text).
     <SqliteFunction(Name:="like", Arguments:=2, FuncType:=FunctionType.Scalar)>
     Friend Class JetLike
         Inherits SqliteFunction
@@ -62,9 +62,9 @@ Namespace Global.System.Data.OleDb
         Public Overrides Function Invoke(ByVal args() As Object) As Object
             If IsDBNull(args(0)) OrElse IsDBNull(args(1)) Then Return DBNull.Value
             Dim expression As String = "^"
-            For Each token As Match In Regex.Matches(CStr(args(0)), "\[(!?)([^\]]*)]|.", RegexOptions.Singleline)
-                If token.Groups(2).Success Then
-                    expression &= "[" & token.Groups(1).Value.Replace("!", "^") & Regex.Escape(token.Groups(2).Value) & "]"
+            For Each token As Match In Regex.Matches(CStr(args(0)), "\[([^\]]*)]|.", RegexOptions.Singleline)
+                If token.Groups(1).Success Then
+                    expression &= "[" & Regex.Escape(token.Groups(1).Value) & "]"
                 ElseIf token.Value = "%" Then
                     expression &= ".*"
                 ElseIf token.Value = "_" Then
