@@ -239,10 +239,9 @@ Public Class codesearch
                     If (ftr = 0) Then 'build x_sql
                         xxxx = InStr(xword(ftr), "%")
                         If xxxx > 0 Then
-                            ' The last character is replaced by [%], and the brackets make the
-                            ' percent sign a literal character. "2%" becomes "2[%]" and the
-                            ' pattern "%2[%]%".
-                            xredo = Left(xword(ftr), Len(xword(ftr)) - 1) + "[%]"
+                            ' Each % is replaced by [%], and the brackets make the percent sign
+                            ' a literal character. "2%" becomes "2[%]" and the pattern "%2[%]%".
+                            xredo = xword(ftr).Replace("%", "[%]")
                             x_sql = "( ((CSTABLE.descplusincludes) Like  ? ))"
                             ' Parameters are not parsed as SQL, so the doubled apostrophe from
                             ' RemoveBadChars is turned back into one. "chef's" is "chef''s" here
@@ -255,7 +254,7 @@ Public Class codesearch
                     Else 'add each subsequent word to the search
                         xxxx = InStr(xword(ftr), "%")
                         If xxxx > 0 Then
-                            xredo = Left(xword(ftr), Len(xword(ftr)) - 1) + "[%]"
+                            xredo = xword(ftr).Replace("%", "[%]")
                             x_sql = x_sql & " and ( ((CSTABLE.Descplusincludes) Like  " & "? )) "
                             params.Add("%" & xredo.Replace("''", "'") & "%")
                         Else
@@ -593,6 +592,8 @@ Public Class codesearch
                     'Setup a new highlight string with feedback from the user.
                     'This matches the text typed in by the user and prevents the system
                     'from using it's own text. The compare is case-insensitive.
+                    ' An empty word, from a leading or doubled space, marks nothing.
+                    If Len(xword(i)) = 0 Then Continue For
                     ouch = (LCase(Left(xword(i), 1)) + Mid(LCase(xword(i)), 2, Len(LCase(xword(i))) - 1))
                     ' Each match is wrapped in ^ and ~ markers rather than tags, so a later word
                     ' cannot match text inside an inserted tag. The match is replaced by the
@@ -660,16 +661,16 @@ Public Class codesearch
         Dim dispsize As String
         Dim i As Integer
         dispsize = Trim(Label1.Text)
-        ' Label1 must start with the count and a space. Str pads a leading space, Trim removes it,
+        ' Label1 starts with the count and a space. Str pads a leading space, Trim removes it,
         ' and " 42 Food Codes Found" yields "42 ", which converts to 42, so all rows fit on one
-        ' page.
-        i = Left(dispsize, InStr(dispsize, " "))
+        ' page. " No Food Codes Found." yields 0 and leaves the page size as it is.
+        i = Val(Left(dispsize, InStr(dispsize, " ")))
         MasterGrid.CurrentPageIndex = 0
         Button3.BackColor = System.Drawing.Color.AliceBlue
         Button5.BackColor = System.Drawing.Color.LightGray
         Button4.BackColor = System.Drawing.Color.LightGray
         Button6.BackColor = System.Drawing.Color.LightGray
-        MasterGrid.PageSize = i
+        If i > 0 Then MasterGrid.PageSize = i
         BindMasterGrid()
 
     End Sub

@@ -86,9 +86,9 @@ Public Class measures
             DataGrid1.DataSource = dsData
             DataGrid1.DataBind()
 
-            ' Only the second result row is checked, so at least two rows must come back. An empty
-            ' Food value there hides grid column 5.
-            If dsData.Tables(0).Rows(1)("food").ToString = "" Then
+            ' Only the second result row is checked. An empty Food value there, or no second row,
+            ' hides grid column 5.
+            If dsData.Tables(0).Rows.Count < 2 OrElse dsData.Tables(0).Rows(1)("food").ToString = "" Then
                 DataGrid1.Columns(5).Visible = False
             Else
                 hyperlink1.NavigateUrl = "columns3.html"
@@ -130,7 +130,7 @@ Public Class measures
             DataGrid1.DataSource = dsData
             DataGrid1.DataBind()
 
-            If dsData.Tables(0).Rows(1)("food").ToString = "" Then
+            If dsData.Tables(0).Rows.Count < 2 OrElse dsData.Tables(0).Rows(1)("food").ToString = "" Then
                 DataGrid1.Columns(5).Visible = False
             Else
                 hyperlink1.NavigateUrl = "columns3.html"
@@ -189,8 +189,8 @@ Public Class measures
             Session("gramwtlist") = listD
             Session("foodlist") = listB
             Dim str As String
-            ' Session("strcodenum") must already be set; ToString on a missing value throws.
-            str = Session("strcodenum").ToString()
+            ' After the session has expired, the food code of this page's query string is handed on.
+            str = CStr(IIf(Session("strcodenum") Is Nothing, Request.QueryString("id"), Session("strcodenum")))
 
             ' Context.Items lives only for the current request. It reaches newnutrients.aspx
             ' because Server.Transfer stays in the same request, where a Redirect would lose it.
@@ -295,6 +295,8 @@ Public Class measures
         ' pre holds the last "(" seen before a ")", so the innermost group is evaluated first.
         ' Setting i back to 0 restarts the scan on the shortened string.
         While InStr(expr, "(") <> 0
+            ' A "(" that is never closed returns the default 0.
+            If i > Len(expr) Then Exit Function
             ch = Mid(expr, i, 1)
             If ch = "(" Then
                 pre = i

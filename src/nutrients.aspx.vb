@@ -67,7 +67,7 @@ Public Class newnutrients
       Dim i As Integer
       Dim k As Integer
       Dim strfoodalone As String
-      Dim servelist As ArrayList
+      Dim servelist As New ArrayList
       Dim strinclude As String
       Dim strnewstr As String
 
@@ -114,7 +114,8 @@ Public Class newnutrients
 
       ' The table has four columns, so servelist may hold at most three portions. The array bound
       ' is servelist.Count, which gives one label cell plus one cell per portion. servelist,
-      ' gramdescriplist, gramwtlist and foodlist must all be in session and line up by index.
+      ' gramdescriplist, gramwtlist and foodlist line up by index; with none in session,
+      ' servelist stays empty and no portion is shown.
       Dim rowdata(servelist.Count) As String
 
       rowdata(0) = "Measure Description"
@@ -188,7 +189,7 @@ Public Class newnutrients
       Datagrid2.DataSource = table
       Datagrid2.DataBind()
 
-      strservewt = Math.Round((gramwtlist(0) * parse(servelist(0))), 1)
+      If servelist.Count > 0 Then strservewt = Math.Round((gramwtlist(0) * parse(servelist(0))), 1)
 
       For k = 0 To servelist.Count - 1
 
@@ -254,8 +255,8 @@ Public Class newnutrients
       servelist = CType(Session("servelist"), ArrayList)
       foodlist = CType(Session("Foodlist"), ArrayList)
       oldff = ""
-      ' With no gram weights only the nutrient names are selected.
-      If (gramwtlist.Count = 0) Then
+      ' With no gram weights, or none in session, only the nutrient names are selected.
+      If (gramwtlist Is Nothing OrElse gramwtlist.Count = 0) Then
          selectfields = "select nutrdesc as  Description"
          scalestring = ""
       Else
@@ -320,6 +321,8 @@ Public Class newnutrients
          ' evaluated and spliced back as text, and scanning restarts from the first character.
          While ((InStr(expr, "(") <> 0))
 
+            ' A "(" that is never closed jumps out, leaving the result at 0.
+            If pos > Len(expr) Then GoTo NoParanMatch
             temp = Mid(expr, pos, 1)
 
             If temp = "(" Then

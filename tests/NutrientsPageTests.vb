@@ -28,6 +28,11 @@ Public Class NutrientsPageTests
         browser.Choose("Bacon", "22600200")
         browser.Calculate("1")
         Assert.Equal("", browser.Text("Label5"))
+
+        ' Opened without portions in the session: no portion columns, no crash.
+        Dim fresh As New Browser()
+        fresh.Open("newnutrients.aspx?id=11112110")
+        Assert.Equal("Measure Description", fresh.Rows("Datagrid2")(0)(0))
     End Sub
 
     <Fact>

@@ -20,6 +20,10 @@ Public Class PortionsPageTests
         Assert.Equal({"Honey oat rings", "1 cup", "37"}, browser.Rows("DataGrid1")(2).Skip(2))
         Assert.Contains("href=""columns3.html""", browser.Page)
         Assert.Contains("Gram Weight", browser.Open("columns3.html"))
+
+        browser.Choose("water", "94000100")
+        Assert.Equal({"1 cup", "237"}, browser.Rows("DataGrid1")(1).Skip(2))
+        Assert.Equal(2, browser.Rows("DataGrid1").Count)
     End Sub
 
     <Fact>
@@ -30,6 +34,14 @@ Public Class PortionsPageTests
         Assert.Contains("action=""/newnutrients.aspx?id=11112110""", browser.Page)
         Assert.Equal({"Measure Description", "1 fl oz", "1 quart"}, browser.Rows("Datagrid2")(0))
         Assert.Equal({"Servings", "2", "1 1/2"}, browser.Rows("Datagrid2")(1))
+
+        ' A session that has expired: the page's own food code is handed on.
+        browser.Choose("milk 2%", "11112110")
+        Dim expired As New Browser()
+        expired.Open("codesearch.aspx")
+        expired.Page = browser.Page
+        expired.Calculate("2")
+        Assert.Equal({"Energy (kcal)", "244"}, expired.Rows("DataGrid1")(0))
     End Sub
 
     <Theory>

@@ -62,6 +62,9 @@ Public Class SearchPageTests
         Assert.Equal(82, browser.Codes().Length)
         browser.Post("Button4", "25")
         Assert.Equal(first, browser.Codes())
+        browser.Search("zzz")
+        browser.Post("Button3", "All")
+        Assert.Equal(" No Food Codes Found.", browser.Text("Label1"))
     End Sub
 
     <Fact>
@@ -88,6 +91,7 @@ Public Class SearchPageTests
 
     <Theory>
     <InlineData("milk whole", "11111000 11121100 11211050 11511000")>
+    <InlineData(" milk  whole", "11111000 11121100 11211050 11511000")>
     <InlineData("""whole milk""", "11511000")>
     <InlineData("2%", "11112110 11114300 11411200 11511200 14201200")>
     <InlineData("%", "11112110 11112210 11114300 11411200 11511200 14201200 51201010 61210000 64104010")>

@@ -109,7 +109,8 @@ INSERT INTO cbgmwt VALUES
 (57123000, 3, 'Frosted oat rings', '1 cup', 38),
 (58106230, 1, NULL, '1 piece, NS as to size', 107),
 (58106230, 2, 'Frozen pizza', '1 piece', 89),
-(58106230, 3, 'Fast food pizza', '1 piece', 107);
+(58106230, 3, 'Fast food pizza', '1 piece', 107),
+(94000100, 1, NULL, '1 cup', 237);
 WITH portion(grp, subline, measdesc, gramwt) AS (VALUES
   (1, 1, '1 cup', 245), (1, 2, '1 oz', 28.35),
   (2, 1, '3 oz', 85), (2, 2, '1 oz, boneless', 28.35),
