@@ -100,7 +100,6 @@ Public Class codesearch
         If Me.Page.IsPostBack = False Then
             MasterGrid.SelectedIndex = -1
         End If
-        Dim incomingfromhelp As String
 
         ' Context.Items lasts only one request, so searchterms is present only after a
         ' Server.Transfer that set it, such as the one in a.
@@ -108,8 +107,7 @@ Public Class codesearch
             'incoming from another page
         Else
             'incoming from the help page or from the measures page
-            incomingfromhelp = Context.Items("searchterms")
-            textBox1.Text = CType(Context.Items("searchterms"), String)
+            textBox1.Text = Context.Items("searchterms")
             MasterGrid.CurrentPageIndex = 0
             BindMasterGrid()
             Exit Sub
@@ -162,7 +160,7 @@ Public Class codesearch
 
         ' An entry that is empty after cleaning runs no query and leaves the grid and label as
         ' they were.
-        If Trim(Len(textbox1.Text)) = 0 Then
+        If Len(textbox1.Text) = 0 Then
             Exit Sub
         End If
 
@@ -172,7 +170,7 @@ Public Class codesearch
 
         Dim conn As OleDb.OleDbConnection
         Dim da As OleDb.OleDbDataAdapter
-        Dim firstchar As Object = Asc(LCase(Mid(textbox1.Text, 1, 1)))
+        Dim firstchar As Integer = Asc(LCase(Mid(textbox1.Text, 1, 1)))
 
         ' Codes 48 to 57 are the digits 0 to 9. An entry is a code search only when it starts with
         ' a digit and holds no %, so "11" searches codes but "1% milk" searches words.
@@ -182,14 +180,12 @@ Public Class codesearch
 
             xword = New ArrayList
 
-            Dim num_char, Bpos, w_pos, ftr As Integer
-            Dim xredo As String
-            Dim xxxx As Integer
+            Dim num_char, Bpos, w_pos, w_num As Integer
+            Dim escapedword As String
+            Dim w_pct As Integer
 
             num_char = 0
             Bpos = 1
-
-            ftr = 0
 
             Dim quote As Boolean
             quote = False
@@ -228,38 +224,38 @@ Public Class codesearch
             'Build the x_sql string
 
             'check to see if the % search char was entered in the first postion
-            If Trim(Len(textbox1.Text)) = 1 And Left(textbox1.Text, 1) = "%" Then
+            If Len(textbox1.Text) = 1 And Left(textbox1.Text, 1) = "%" Then
                 'if so just search on %
                 x_sql = "CSTABLE.Descplusincludes Like '%[%]%'"
             Else
                 'build the search string and search on the words entered
-                For ftr = 0 To xword.Count - 1
-                    xword(ftr) = xword(ftr).Replace(Chr(34), "")
+                For w_num = 0 To xword.Count - 1
+                    xword(w_num) = xword(w_num).Replace(Chr(34), "")
 
-                    If (ftr = 0) Then 'build x_sql
-                        xxxx = InStr(xword(ftr), "%")
-                        If xxxx > 0 Then
+                    If (w_num = 0) Then 'build x_sql
+                        w_pct = InStr(xword(w_num), "%")
+                        If w_pct > 0 Then
                             ' Each % is replaced by [%], and the brackets make the percent sign
                             ' a literal character. "2%" becomes "2[%]" and the pattern "%2[%]%".
-                            xredo = xword(ftr).Replace("%", "[%]")
+                            escapedword = xword(w_num).Replace("%", "[%]")
                             x_sql = "( ((CSTABLE.descplusincludes) Like  ? ))"
                             ' Parameters are not parsed as SQL, so the doubled apostrophe from
                             ' RemoveBadChars is turned back into one. "chef's" is "chef''s" here
                             ' and is searched as "%chef's%".
-                            params.Add("%" & xredo.Replace("''", "'") & "%")
+                            params.Add("%" & escapedword.Replace("''", "'") & "%")
                         Else
                             x_sql = "( ((CSTABLE.descplusincludes) Like  ? ))"
-                            params.Add("%" & CStr(xword(ftr)).Replace("''", "'") & "%")
+                            params.Add("%" & CStr(xword(w_num)).Replace("''", "'") & "%")
                         End If
                     Else 'add each subsequent word to the search
-                        xxxx = InStr(xword(ftr), "%")
-                        If xxxx > 0 Then
-                            xredo = xword(ftr).Replace("%", "[%]")
+                        w_pct = InStr(xword(w_num), "%")
+                        If w_pct > 0 Then
+                            escapedword = xword(w_num).Replace("%", "[%]")
                             x_sql = x_sql & " and ( ((CSTABLE.Descplusincludes) Like  " & "? )) "
-                            params.Add("%" & xredo.Replace("''", "'") & "%")
+                            params.Add("%" & escapedword.Replace("''", "'") & "%")
                         Else
                             x_sql = x_sql + " and ( ((CSTABLE.Descplusincludes) Like  " & "? )) "
-                            params.Add("%" & CStr(xword(ftr)).Replace("''", "'") & "%")
+                            params.Add("%" & CStr(xword(w_num)).Replace("''", "'") & "%")
                         End If
                     End If
                 Next
@@ -276,39 +272,38 @@ Public Class codesearch
 
 
         Else
-            Dim kk As String
-            kk = textbox1.Text
-            kk = kk.Replace("@", "")
-            kk = kk.Replace("#", "")
-            kk = kk.Replace("$", "")
-            kk = kk.Replace("&", "")
-            kk = kk.Replace("*", "")
-            kk = kk.Replace("!", "")
-            kk = kk.Replace("(", "")
-            kk = kk.Replace("@", "")
-            kk = kk.Replace("?", "")
-            kk = kk.Replace("~", "")
-            kk = kk.Replace(":", "")
-            kk = kk.Replace(";", "")
-            kk = kk.Replace("<", "")
-            kk = kk.Replace(">", "")
-            kk = kk.Replace("[", "")
-            kk = kk.Replace("]", "")
-            kk = kk.Replace("{", "")
-            kk = kk.Replace("}", "")
-            kk = kk.Replace("|", "")
-            kk = kk.Replace("\", "")
-            kk = kk.Replace("=", "")
-            kk = kk.Replace("+", "")
-            kk = kk.Replace("-", "")
-            kk = kk.Replace("_", "")
-            kk = kk.Replace(",", "")
+            Dim codetext As String
+            codetext = textbox1.Text
+            codetext = codetext.Replace("@", "")
+            codetext = codetext.Replace("#", "")
+            codetext = codetext.Replace("$", "")
+            codetext = codetext.Replace("&", "")
+            codetext = codetext.Replace("*", "")
+            codetext = codetext.Replace("!", "")
+            codetext = codetext.Replace("(", "")
+            codetext = codetext.Replace("?", "")
+            codetext = codetext.Replace("~", "")
+            codetext = codetext.Replace(":", "")
+            codetext = codetext.Replace(";", "")
+            codetext = codetext.Replace("<", "")
+            codetext = codetext.Replace(">", "")
+            codetext = codetext.Replace("[", "")
+            codetext = codetext.Replace("]", "")
+            codetext = codetext.Replace("{", "")
+            codetext = codetext.Replace("}", "")
+            codetext = codetext.Replace("|", "")
+            codetext = codetext.Replace("\", "")
+            codetext = codetext.Replace("=", "")
+            codetext = codetext.Replace("+", "")
+            codetext = codetext.Replace("-", "")
+            codetext = codetext.Replace("_", "")
+            codetext = codetext.Replace(",", "")
 
             'search just on food code number
             x_sql = "cstable.codenumber like ? "
             ' The value is sent as a parameter, so the doubling done by RemoveBadChars is undone
             ' here. "11-100" reaches this line as "11100" and becomes the prefix pattern "11100%".
-            params.Add(kk.Replace("''", "'") & "%")
+            params.Add(codetext.Replace("''", "'") & "%")
 
             Q = "select codenumber as [Food Code], " & _
             "codedesc as [Description], " & _
@@ -391,27 +386,20 @@ Public Class codesearch
         res = res.Replace("&", "")
         res = res.Replace("*", "")
         res = res.Replace("!", "")
-        res = res.Replace("(", "")
-        res = res.Replace("@", "")
         res = res.Replace("?", "")
         res = res.Replace("~", "")
         res = res.Replace(":", "")
         res = res.Replace(";", "")
         res = res.Replace("<", "")
         res = res.Replace(">", "")
-        res = res.Replace("[", "")
-        res = res.Replace("]", "")
         res = res.Replace("{", "")
         res = res.Replace("}", "")
         res = res.Replace("|", "")
         res = res.Replace("\", "")
         res = res.Replace("/", "")
         res = res.Replace("=", "")
-        res = res.Replace("+", "")
         res = res.Replace("_", "")
         res = res.Replace(",", "")
-        res = res.Replace("{", "")
-        res = res.Replace("}", "")
         res = res.Replace("^", "")
 
         Return res
@@ -423,20 +411,17 @@ Public Class codesearch
         Optional ByVal cs As Boolean = False) As Integer
         ' Any exception leaves the function without a Return, so it gives 0.
         Try
-            Dim ri As Short = IIf(cs, 1, 0)
+            ' cs True compares case-insensitively (Text), otherwise binary.
+            Dim compMeth As CompareMethod = IIf(cs, CompareMethod.Text, CompareMethod.Binary)
             Dim iOccurs As Integer = 0
             Dim iPos As Integer = 0
             Dim iStartPos As Integer = 1
-            Dim iLastFound As Integer = 1
-            Dim iEndPos As Integer = 0
             Do
-                ' ri is 1 (CompareMethod.Text, case-insensitive) when cs is True, else 0 (Binary).
                 ' Searching resumes one past each hit, so overlapping matches count: "aa" occurs
                 ' twice in "aaa".
-                iPos = InStr(iStartPos, CType(rsStr, String), rsExp, CType(ri, CompareMethod))
+                iPos = InStr(iStartPos, CType(rsStr, String), rsExp, compMeth)
                 If iPos > 0 Then
                     iStartPos = iPos + 1
-                    iLastFound = iPos
                     iOccurs += 1
                 Else : Exit Do
                 End If
@@ -460,18 +445,15 @@ Public Class codesearch
 
     Sub Code_ItemDatabound(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridItemEventArgs)
 
-        Dim strItemProp As String
-
         ' Only item and alternating rows get the hover colour. On mouseout, items go back to white
         ' and all other rows except the header go to light grey.
         If e.Item.ItemType = ListItemType.Item Or e.Item.ItemType = ListItemType.AlternatingItem Then
             e.Item.Attributes.Add("onmouseover", "this.style.backgroundColor='#FFFF5E'")
         End If
-        strItemProp = e.Item.ItemType.ToString()
         If e.Item.ItemType = ListItemType.Item Then
             e.Item.Attributes.Add("onmouseout", "this.style.backgroundColor='#FFFFFF'")
         Else
-            If strItemProp <> "Header" Then
+            If e.Item.ItemType <> ListItemType.Header Then
                 e.Item.Attributes.Add("onmouseout", "this.style.backgroundColor='#F5F5F5'")
             End If
         End If
@@ -490,11 +472,9 @@ Public Class codesearch
             Session("strcode") = e.Item.Cells(1).Text
             Session("strcodenum") = e.Item.Cells(0).Text
             Session("strinclude") = e.Item.Cells(2).Text
-            Dim nohelp As String = "FALSE"
-
             ' wipe out the helprecord panel ID stored in the session
 
-            Session("nohelp") = nohelp
+            Session("nohelp") = "FALSE"
             Context.Items("searchterms") = textBox1.Text
 
             ' Context.Items is set just before the transfer so the search text reaches the next
@@ -548,7 +528,7 @@ Public Class codesearch
 
 #End Region
 
-#Region " On Select Changed "
+#Region " On Dispose "
 
     Sub disposedcodesearch(ByVal sender As Object, ByVal e As System.EventArgs)
 
@@ -557,7 +537,7 @@ Public Class codesearch
 
 #End Region
 
-#Region " On Application Dispose "
+#Region " On Edit Command "
 
     Sub editcodesearch(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs)
 
@@ -574,7 +554,7 @@ Public Class codesearch
         ' For DBNull the function ends without a Return and gives Nothing.
         If Not IsDBNull(InputTxt) Then
 
-            Dim OutTxt, tmp1, ouch As String
+            Dim OutTxt, tmp1, lowerword As String
             Dim pre As String = "^"
             Dim post As String = "~"
 
@@ -582,8 +562,7 @@ Public Class codesearch
             tmp1 = Trim(Convert.ToString(InputTxt))
 
             ' only_number here is the Boolean parameter, which hides the field of the same name.
-            ' CType("false", Boolean) is False.
-            If only_number = CType("false", Boolean) Then
+            If Not only_number Then
                 'highlight text other than food code number
                 Dim i As Integer
                 ' xword is filled by BindMasterGrid in the same request, so Highlight only works
@@ -594,11 +573,11 @@ Public Class codesearch
                     'from using it's own text. The compare is case-insensitive.
                     ' An empty word, from a leading or doubled space, marks nothing.
                     If Len(xword(i)) = 0 Then Continue For
-                    ouch = (LCase(Left(xword(i), 1)) + Mid(LCase(xword(i)), 2, Len(LCase(xword(i))) - 1))
+                    lowerword = LCase(xword(i))
                     ' Each match is wrapped in ^ and ~ markers rather than tags, so a later word
                     ' cannot match text inside an inserted tag. The match is replaced by the
                     ' lowercased typed word, not the stored text.
-                    tmp1 = Regex.Replace(tmp1, CStr(xword(i)), pre & ouch & post, RegexOptions.IgnoreCase)
+                    tmp1 = Regex.Replace(tmp1, CStr(xword(i)), pre & lowerword & post, RegexOptions.IgnoreCase)
 
                 Next
 
@@ -607,7 +586,7 @@ Public Class codesearch
                 OutTxt = Regex.Replace(tmp1, "\" + pre, StartTag)
                 ' The ^ marker was escaped in the previous step because ^ is a regex anchor. ~ has
                 ' no special meaning and needs no escape.
-                OutTxt = Regex.Replace(OutTxt, "" & post, EndTag)
+                OutTxt = Regex.Replace(OutTxt, post, EndTag)
 
                 'The next line will force the first letter to be upper-case
                 If Mid(OutTxt, 1, 5) = "<span" Then
@@ -627,7 +606,7 @@ Public Class codesearch
 
 #End Region
 
-#Region " Page Size change event "
+#Region " Selected Index Changed "
 
     Private Sub MasterGrid_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MasterGrid.SelectedIndexChanged
 
@@ -692,11 +671,9 @@ Public Class codesearch
     Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         ' Any value other than "TRUE" hides the help panels in Page_Init. The redirect starts a
         ' fresh request with no view state.
-        Dim nohelp As String = "false"
-
         ' wipe out the helprecord panel ID stored in the session
 
-        Session("nohelp") = nohelp
+        Session("nohelp") = "false"
 
         Response.Redirect("codesearch.aspx")
 
