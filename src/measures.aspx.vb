@@ -1,4 +1,3 @@
-Imports System.Data.SqlClient
 Imports System.Data.OleDb
 Imports System.Math
 Imports System.Web.UI.WebControls
@@ -55,11 +54,9 @@ Public Class measures
         Dim strcode2 As String
 
         If Not (Page.IsPostBack) Then
-            Dim variable As String
             ' Set by the previous page before transferring here. It is written back on submit so
             ' the search terms carry forward.
-            variable = Context.Items("searchterms")
-            textBox2m.Text = variable
+            textBox2m.Text = Context.Items("searchterms")
 
             ' Clears any highlighted row on first load.
             DataGrid1.SelectedIndex = -1
@@ -139,29 +136,28 @@ Public Class measures
     End Sub
 
     Public Sub Button1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Button1.Click
-        Dim Ex1, Ex2, expression, str1 As String
+        Dim Ex1, Ex2, expression As String
         Dim rowSelector As RowSelectorColumn = RowSelectorColumn.FindColumn(DataGrid1)
         Dim Selected As Integer
         Dim Spaceloc As Integer
         Dim i As Integer
 
-        Dim listA As ArrayList = New ArrayList()
-        Dim listB As ArrayList = New ArrayList()
-        Dim listC As ArrayList = New ArrayList()
-        Dim listD As ArrayList = New ArrayList()
-        Dim wasSelected As Boolean = False
+        Dim servelist As ArrayList = New ArrayList()
+        Dim foodlist As ArrayList = New ArrayList()
+        Dim gramdescrip As ArrayList = New ArrayList()
+        Dim gramwtlist As ArrayList = New ArrayList()
         If (validateservings()) Then
 
-            ' listA to listD are parallel: index i in each list belongs to the same selected row,
+            ' The four lists are parallel: index i in each list belongs to the same selected row,
             ' in SelectedIndexes order.
             For Each Selected In rowSelector.SelectedIndexes
-                listA.Add(CType((DataGrid1.Items(Selected).FindControl("textbox1")), TextBox).Text)
-                listB.Add(CType(DataGrid1.Items(Selected), TableRow).Cells(2).Text)
-                listC.Add(CType(DataGrid1.Items(Selected), TableRow).Cells(3).Text)
-                listD.Add(CType(DataGrid1.Items(Selected), TableRow).Cells(4).Text)
+                servelist.Add(CType((DataGrid1.Items(Selected).FindControl("textbox1")), TextBox).Text)
+                foodlist.Add(DataGrid1.Items(Selected).Cells(2).Text)
+                gramdescrip.Add(DataGrid1.Items(Selected).Cells(3).Text)
+                gramwtlist.Add(DataGrid1.Items(Selected).Cells(4).Text)
             Next Selected
-            For i = 0 To (listA.Count - 1)
-                expression = Trim(listA(i))
+            For i = 0 To (servelist.Count - 1)
+                expression = Trim(servelist(i))
 
                 Spaceloc = InStr(expression, " ")
                 ' With no space Spaceloc is 0, so this tests the first character instead, and a
@@ -176,28 +172,27 @@ Public Class measures
                 If Spaceloc > 0 And InStr(Spaceloc + 1, expression, "/") > 0 Then
                     Ex1 = (Left(expression, Spaceloc - 1))
                     Ex2 = (Mid(expression, Spaceloc + 1, Len(expression) - Spaceloc + 1))
-                    str1 = Ex1 & "+" & Ex2
-                    listA(i) = str1
+                    servelist(i) = Ex1 & "+" & Ex2
                 End If
 
             Next i
 
             ' The results page reads these session keys, so their names and the list order must
             ' stay in step with it.
-            Session("servelist") = listA
-            Session("gramdescrip") = listC
-            Session("gramwtlist") = listD
-            Session("foodlist") = listB
-            Dim str As String
+            Session("servelist") = servelist
+            Session("gramdescrip") = gramdescrip
+            Session("gramwtlist") = gramwtlist
+            Session("foodlist") = foodlist
+            Dim foodcodenum As String
             ' After the session has expired, the food code of this page's query string is handed on.
-            str = CStr(IIf(Session("strcodenum") Is Nothing, Request.QueryString("id"), Session("strcodenum")))
+            foodcodenum = CStr(IIf(Session("strcodenum") Is Nothing, Request.QueryString("id"), Session("strcodenum")))
 
             ' Context.Items lives only for the current request. It reaches newnutrients.aspx
             ' because Server.Transfer stays in the same request, where a Redirect would lose it.
             Context.Items("searchterms") = textBox2m.Text
 
             ' Passing True keeps the posted form and query string available to the target page.
-            Server.Transfer("newnutrients.aspx?id=" & str, True)
+            Server.Transfer("newnutrients.aspx?id=" & foodcodenum, True)
         End If
     End Sub
 
@@ -497,12 +492,9 @@ skip:
         Try
             'rsStr is the string to be searched
             'rsExp is the expression to be searched for
-            Dim compMeth As Short = IIf(cs, CompareMethod.Text, CompareMethod.Binary)
+            Dim compMeth As CompareMethod = IIf(cs, CompareMethod.Text, CompareMethod.Binary)
             Dim iLoc As Integer = 0
-            Dim iStart As Integer = 0
             Dim i As Integer = 1
-            ' iCount is unused; the result comes from iHold.
-            Dim iCount As Integer = 1
             Dim iHold As Integer = 0
 
             Do
@@ -511,7 +503,6 @@ skip:
                 ' Restarting one past the match counts overlapping hits, so "aa" occurs twice in
                 ' "aaa". Any exception makes the result 0.
                 i = iLoc + 1
-                iStart = iLoc
                 iHold += 1
             Loop
 
@@ -557,11 +548,11 @@ skip:
     ''' Escapes quotes and turns line feeds into "\n" while dropping carriage returns, so the text
     ''' stays one valid single-quoted JavaScript string. Each call replaces the previous message.
     ''' </summary>
-    Public Sub say(ByVal message As String)
+    Public Sub Say(ByVal message As String)
         'displays javascript alert box to user
         message = message.Replace("'", "\'")
-        message = message.Replace(Convert.ToChar(10), "\n")
-        message = message.Replace(Convert.ToChar(13), "")
+        message = message.Replace(vbLf, "\n")
+        message = message.Replace(vbCr, "")
         ltlAlert.Text = "alert('" + message + "')"
     End Sub
 End Class
