@@ -66,7 +66,6 @@ Public Class newnutrients
       Dim foodlist As ArrayList
       Dim i As Integer
       Dim k As Integer
-      Dim strfoodalone As String
       Dim servelist As New ArrayList
       Dim strinclude As String
       Dim strnewstr As String
@@ -93,9 +92,6 @@ Public Class newnutrients
          If (Left(strinclude, 1) <> "&") Then
             Label5.Text = "(Includes: " & Session("strinclude") & ")"
          End If
-      End If
-      If (Not (Session("foodone") Is Nothing)) Then
-         strfoodalone = CType(Session("foodone"), String)
       End If
 
       Dim ds As DataSet
@@ -179,17 +175,8 @@ Public Class newnutrients
       DataGrid1.Columns.Add(bfield)
 
 
-      Dim bfield2 As BoundColumn
-
-      bfield2 = New BoundColumn
-      bfield2.ItemStyle.Width = Unit.Pixel(200)
-      bfield2.ItemStyle.Wrap = True
-
-
       Datagrid2.DataSource = table
       Datagrid2.DataBind()
-
-      If servelist.Count > 0 Then strservewt = Math.Round((gramwtlist(0) * parse(servelist(0))), 1)
 
       For k = 0 To servelist.Count - 1
 
@@ -199,7 +186,7 @@ Public Class newnutrients
          bfield.HeaderText = (foodlist(k) & " " & servelist(k) & "* " & gramdescriplist(k) & " " & Str(strservewt) & "g")
          ' This name must match the alias built in GetDataSet, which is "Field" plus the index
          ' with no spaces. Otherwise the bound column finds no data.
-         bfield.DataField = "Field" & Trim(Int(k))
+         bfield.DataField = "Field" & k
          bfield.ItemStyle.Width = Unit.Pixel(120)
          bfield.ItemStyle.HorizontalAlign = HorizontalAlign.Right
          bfield.ItemStyle.Wrap = True
@@ -235,26 +222,18 @@ Public Class newnutrients
       Dim k As Integer
       Dim strscalevalue As Double
 
-      Dim oldff As String
-
-      Dim gramdescriplist As ArrayList
       Dim gramwtlist As ArrayList
-      Dim foodlist As ArrayList
       Dim foodcodenum As String
       Dim servelist As ArrayList
 
       ' foodcodenum is code id get from select return button
-      foodcodenum = CType(Request.QueryString("id"), String)
+      foodcodenum = Request.QueryString("id")
 
       '----measure description scale choice-----
       scalestring = ""
       selectfields = ""
-      gramdescriplist = CType(Session("gramdescrip"), ArrayList)
-
       gramwtlist = CType(Session("gramwtlist"), ArrayList)
       servelist = CType(Session("servelist"), ArrayList)
-      foodlist = CType(Session("Foodlist"), ArrayList)
-      oldff = ""
       ' With no gram weights, or none in session, only the nutrient names are selected.
       If (gramwtlist Is Nothing OrElse gramwtlist.Count = 0) Then
          selectfields = "select nutrdesc as  Description"
@@ -263,7 +242,6 @@ Public Class newnutrients
 
          For k = 0 To servelist.Count - 1
             If (k < (servelist.Count - 1)) Then
-               strscalevalue = (gramwtlist(k) * parse(servelist(k))) / 100
                ' The factor uses the same 0.1 g rounded weight shown in the header, divided by
                ' 100; 56.7 g gives 0.567.
                strscalevalue = Math.Round((gramwtlist(k) * parse(servelist(k))), 1) / 100
@@ -271,7 +249,6 @@ Public Class newnutrients
                ' aliases read Field0, Field1 and so on.
                scalestring = scalestring & ", Round(((nutval) *(" & strscalevalue & ")),decimal) as  Field" & Trim(Str(k))
             Else
-               strscalevalue = (gramwtlist(k) * parse(servelist(k))) / 100
                strscalevalue = Math.Round((gramwtlist(k) * parse(servelist(k))), 1) / 100
                scalestring = scalestring & ", Round(((nutval) *(" & strscalevalue & ")),decimal) as  Field" & Trim(Str(servelist.Count - 1))
             End If
@@ -600,7 +577,6 @@ NoParanMatch:
 
     End Sub
 
-'-----
    Private Sub Button3_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button3.Click
       Context.Items("searchterms") = textBox2n.Text
       Server.Transfer("codesearch.aspx", True)
@@ -622,15 +598,13 @@ NoParanMatch:
 
       End If
 
-      Dim strtype As String = e.Item.ItemType.ToString()
-
       If (e.Item.ItemType = ListItemType.Item) Then
 
          'when the mouse goes off the item, it goes back to original color 
          e.Item.Attributes.Add("onmouseout", _
          "this.style.backgroundColor='#FFFFFF'")
 
-      ElseIf (strtype <> "Header") Then
+      ElseIf (e.Item.ItemType <> ListItemType.Header) Then
 
          e.Item.Attributes.Add("onmouseout", _
          "this.style.backgroundColor='whitesmoke'")
