@@ -1,7 +1,7 @@
 Imports Xunit
 
-' newnutrients.aspx: jobs 14 and 15 (and 8, the way back to the results) of shared/JOBS.md,
-' then the arithmetic the page rests on.
+' newnutrients.aspx: what the nutrients page shows and its ways back, then the arithmetic the
+' page rests on.
 <Collection("site")>
 Public Class NutrientsPageTests
 

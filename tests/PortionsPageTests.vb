@@ -1,6 +1,6 @@
 Imports Xunit
 
-' measures.aspx: jobs 9 to 13 of shared/JOBS.md, then the serving checks.
+' measures.aspx: what the portions page does, then the serving checks.
 <Collection("site")>
 Public Class PortionsPageTests
 

@@ -1,6 +1,6 @@
 Imports Xunit
 
-' codesearch.aspx: jobs 1 to 8 of shared/JOBS.md, then the search rules.
+' codesearch.aspx: what the search page does, then the search rules.
 <Collection("site")>
 Public Class SearchPageTests
 
